@@ -640,16 +640,18 @@ Public Class MonitorService
         ''' <summary>
         ''' Auto picks CreateProcessAsUserW on Unicode systems, matching String fields in
         ''' STARTUPINFO.
+        ''' The two names passed as Nothing are plain strings: Mono's ByRef string marshalling
+        ''' throws on Nothing.
         ''' </summary>
         Private Declare Auto Function CreateProcessAsUser Lib "advapi32" (ByVal hToken As IntPtr, _
-                                            ByVal strApplicationName As String, _
+                                            <MarshalAs(UnmanagedType.LPTStr)> ByVal strApplicationName As String, _
                                             ByVal strCommandLine As String, _
                                             ByRef lpProcessAttributes As SECURITY_ATTRIBUTES, _
                                             ByRef lpThreadAttributes As SECURITY_ATTRIBUTES, _
                                             ByVal bInheritHandles As Boolean, _
                                             ByVal dwCreationFlags As Integer, _
                                             ByVal lpEnvironment As IntPtr, _
-                                            ByVal lpCurrentDriectory As String, _
+                                            <MarshalAs(UnmanagedType.LPTStr)> ByVal lpCurrentDriectory As String, _
                                             ByRef lpStartupInfo As STARTUPINFO, _
                                             ByRef lpProcessInformation As PROCESS_INFORMATION) As Boolean
 
