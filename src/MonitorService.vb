@@ -212,11 +212,11 @@ Public Class MonitorService
         Dim sProcessToCompare As String
 
         Dim proc() As Process = Process.GetProcesses()
-        ' The limit is the entry's notRespondTimes when above zero, otherwise
+        ' The limit is the entry's maxNotRespondTimes (MaxTries) when above zero, otherwise
         ' DefaultMaxNotRespondTimes.
         Dim iMaxNotRespondTimes As Integer = DefaultMaxNotRespondTimes
-        If targetService.notRespondTimes > 0 Then
-            iMaxNotRespondTimes = targetService.notRespondTimes
+        If targetService.maxNotRespondTimes > 0 Then
+            iMaxNotRespondTimes = targetService.maxNotRespondTimes
         End If
         For Each anApp As Process In proc
 
@@ -390,7 +390,7 @@ Public Class MonitorService
 
 
     Private Sub writeToLog(ByRef text As String)
-
+        If writeToLogFile AndAlso Not IsNothing(txtStream) Then txtStream.WriteLine(text)
     End Sub
 
     ''' <summary>
