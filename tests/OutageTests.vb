@@ -4,8 +4,13 @@ Public Class OutageTests
         Return ServiceTimers(service).First(Function(timer) timer.Value.name = name).Key
     End Function
 
-    Private Sub Tick(ByVal service As MonitorService, ByVal timer As Timers.Timer)
-        CallService(service, "timerElapsed", timer, EventArgs.Empty)
+    ''' <summary>
+    ''' Raises the entry's timer as often as given, as the elapsed timer does.
+    ''' </summary>
+    Private Sub Tick(ByVal service As MonitorService, ByVal name As String, ByVal times As Integer)
+        For count As Integer = 1 To times
+            CallService(service, "timerElapsed", TimerOf(service, name), EventArgs.Empty)
+        Next
     End Sub
 
     <Fact>
@@ -17,14 +22,13 @@ Public Class OutageTests
         Dim explorer As Process = Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "explorer"))
         Dim service As MonitorService = StartService(settings)
         Try
-            Dim timer As Timers.Timer = TimerOf(service, "montest-down")
-            Tick(service, timer)
+            Tick(service, "montest-down", 1)
             Assert.True(SpinWait.SpinUntil(Function() File.Exists(marker), 5000))
-            Assert.True(ServiceTimers(service)(timer).restartTried)
+            Assert.True(ServiceTimers(service)(TimerOf(service, "montest-down")).restartTried)
             Assert.Contains("Der Prozess 'montest-down' wird neugestartet", EventMessages())
 
             File.Delete(marker)
-            Tick(service, timer)
+            Tick(service, "montest-down", 1)
             Thread.Sleep(1000)
             Assert.False(File.Exists(marker))
         Finally
@@ -46,17 +50,13 @@ Public Class OutageTests
         Using smtp As New SmtpListener(port)
             Dim service As MonitorService = StartService(settings)
             Try
-                For tick As Integer = 1 To 3
-                    Me.Tick(service, TimerOf(service, "montest-restart"))
-                Next
+                Tick(service, "montest-restart", 3)
                 Assert.Equal(2, smtp.Mails.Count)
                 Assert.Contains("To: admin@localhost", smtp.Mails(0))
                 Assert.Contains("Es wird versucht, den Prozess neuzustarten.", smtp.Mails(0))
                 Assert.Contains("Der Prozess 'montest-restart' konnte nicht neugestartet werden.", smtp.Mails(1))
 
-                For tick As Integer = 1 To 2
-                    Me.Tick(service, TimerOf(service, "montest-norestart"))
-                Next
+                Tick(service, "montest-norestart", 2)
                 Assert.Equal(3, smtp.Mails.Count)
                 Assert.DoesNotContain("neuzustarten", smtp.Mails(2))
                 Assert.DoesNotContain("konnte nicht", smtp.Mails(2))
