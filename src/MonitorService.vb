@@ -220,8 +220,10 @@ Public Class MonitorService
         End If
         For Each anApp As Process In proc
 
-            writeToLog("Process: " & anApp.ProcessName)
             Try
+                ' ProcessName throws for a process that ended after GetProcesses; the Catch below
+                ' skips it.
+                writeToLog("Process: " & anApp.ProcessName)
 
                 ' MainModule throws for processes the service may not query and for 64-bit
                 ' processes seen from a 32-bit process. The plain name is used then, so such a
