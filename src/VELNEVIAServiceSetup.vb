@@ -66,14 +66,16 @@ Imports System.ServiceProcess
 
 
     ''' <summary>
-    ''' Errors are caught so a failed start never rolls back the installation.
+    ''' Runs once SrvInstaller has registered the service. Errors are caught so a failed start never
+    ''' rolls back the installation.
     ''' </summary>
-    Private Sub SrvProcessInstaller_AfterInstall(ByVal sender As Object, ByVal e As System.Configuration.Install.InstallEventArgs) Handles SrvProcessInstaller.AfterInstall
+    Private Sub SrvInstaller_AfterInstall(ByVal sender As Object, ByVal e As System.Configuration.Install.InstallEventArgs) Handles SrvInstaller.AfterInstall
         Try
             ' Takes the name from SrvInstaller so both stay the same.
-            Dim controller As ServiceController = New ServiceController(SrvInstaller.ServiceName)
+            Using controller As ServiceController = New ServiceController(SrvInstaller.ServiceName)
 
-            controller.Start()
+                controller.Start()
+            End Using
         Catch ex As Exception
 
         End Try
