@@ -119,7 +119,8 @@ Public Class MonitorService
 
 
     ''' <summary>
-    ''' Any exception ends the remaining steps here, but the service still counts as started.
+    ''' Any exception ends the remaining steps here. It is written to the event log and thrown on,
+    ''' so the service does not count as started.
     ''' </summary>
     Protected Overloads Overrides Sub OnStart(ByVal args() As String)
         Try
@@ -140,6 +141,8 @@ Public Class MonitorService
             createLogfile()
 
         Catch ex As Exception
+            EventLog.WriteEntry(evtLogSource, "Der Dienst konnte nicht gestartet werden: " & ex.Message, EventLogEntryType.Error)
+            Throw
         End Try
     End Sub
 
