@@ -47,9 +47,9 @@ Public Class MonitorService
 
     ''' <summary>
     ''' One timer per configured process. The timer is the key, so timerElapsed finds its entry from
-    ''' sender.
+    ''' sender. Ticks and a reload can use it at the same time, hence the concurrent dictionary.
     ''' </summary>
-    Private timers As New Dictionary(Of Timer, ConfigManager.ProcessConfig)()
+    Private timers As New ConcurrentDictionary(Of Timer, ConfigManager.ProcessConfig)()
 #End Region
 
 #Region "Methods"
@@ -430,7 +430,7 @@ Public Class MonitorService
             ' after a full interval.
             AddHandler newTimer.Elapsed, AddressOf Me.timerElapsed
 
-            timers.Add(newTimer, targetConfig)
+            timers.TryAdd(newTimer, targetConfig)
 
         Next
 

@@ -17,8 +17,7 @@ Public Class ReloadTests
 
             CallService(service, "OnCustomCommand", 130)
             Assert.False(oldTimer.Enabled)
-            Assert.Equal({"montest-a", "montest-b"}, ServiceTimers(service).Values.Select(Function(entry) entry.name))
-            Assert.Equal({120000.0, 180000.0}, ServiceTimers(service).Keys.Select(Function(timer) timer.Interval))
+            Assert.Equal({"montest-a 120000", "montest-b 180000"}, ServiceTimers(service).Select(Function(timer) timer.Value.name & " " & timer.Key.Interval).OrderBy(Function(line) line))
             Assert.Equal(2, EventMessages().Where(Function(message) message = "Die Konfiguration wurde neu geladen.").Count())
         Finally
             CallService(service, "OnStop")

@@ -10,7 +10,7 @@ Module TestSupport
         Return GetType(MonitorService).GetMethod(name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic).Invoke(service, args)
     End Function
 
-    Public Function ServiceTimers(ByVal service As MonitorService) As Dictionary(Of Timers.Timer, ConfigManager.ProcessConfig)
+    Public Function ServiceTimers(ByVal service As MonitorService) As Concurrent.ConcurrentDictionary(Of Timers.Timer, ConfigManager.ProcessConfig)
         Return GetType(MonitorService).GetField("timers", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(service)
     End Function
 
