@@ -656,7 +656,7 @@ Public Class MonitorService
                                             ByVal bInheritHandles As Boolean, _
                                             ByVal dwCreationFlags As Integer, _
                                             ByVal lpEnvironment As IntPtr, _
-                                            <MarshalAs(UnmanagedType.LPTStr)> ByVal lpCurrentDriectory As String, _
+                                            <MarshalAs(UnmanagedType.LPTStr)> ByVal lpCurrentDirectory As String, _
                                             ByRef lpStartupInfo As STARTUPINFO, _
                                             ByRef lpProcessInformation As PROCESS_INFORMATION) As Boolean
 
