@@ -94,7 +94,7 @@ Public Class ConfigManager
             setting.recipientMail = If(IsDBNull(rowObject(fieldRecipientMail)), "", rowObject(fieldRecipientMail))
             setting.restartProcess = If(IsDBNull(rowObject(fieldRestartProcess)), False, rowObject(fieldRestartProcess))
             setting.compareFullPath = If(IsDBNull(rowObject(fieldUseFullPath)), False, rowObject(fieldUseFullPath))
-            setting.maxNotRespondTimes = If(IsDBNull(rowObject(fieldMaxTries)), False, rowObject(fieldMaxTries))
+            setting.maxNotRespondTimes = If(IsDBNull(rowObject(fieldMaxTries)), 0, rowObject(fieldMaxTries))
 
             ' Runtime counters are not stored and start fresh on every getConfig call.
             setting.notRespondTimes = 0
