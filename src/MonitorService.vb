@@ -794,8 +794,8 @@ Public Class MonitorService
                 retVal = DuplicateTokenEx(token, _
                      Convert.ToUInt32(TOKEN_ASSIGN_PRIMARY Or TOKEN_DUPLICATE Or TOKEN_QUERY), _
                      sa, _
-                     CType(SECURITY_IMPERSONATION_LEVEL.SecurityIdentification, Integer), _
-                     CType(TOKEN_TYPE.TokenPrimary, Integer), _
+                     SECURITY_IMPERSONATION_LEVEL.SecurityIdentification, _
+                     TOKEN_TYPE.TokenPrimary, _
                       primaryToken)
 
                 If (retVal = False) Then
